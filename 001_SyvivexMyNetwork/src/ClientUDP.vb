@@ -23,6 +23,21 @@ Public Class IpEventArgs
     End Sub
 End Class
 
+''' <summary>
+''' Public pairing of a remote endpoint with a connection time.
+''' </summary>
+Public Class ClientConnecte
+    Public IpDistanteEndPoint As IPEndPoint
+    Public DateHeureConnexion As DateTime
+    Public Sub New(ByVal IpDistanteEndPoint As IPEndPoint, ByVal DateHeureConnexion As DateTime)
+        Me.IpDistanteEndPoint = IpDistanteEndPoint
+        Me.DateHeureConnexion = DateHeureConnexion
+    End Sub
+    Public Sub New(ByVal IpDistanteEndPoint As IPEndPoint)
+        Me.New(IpDistanteEndPoint, DateTime.Now)
+    End Sub
+End Class
+
 Public Class ClientUdp
 
     Private _ClientUdp As UdpClient
@@ -160,18 +175,6 @@ Public Class ClientUdp
         Public Sub New(ByVal TailleBufferTampon As Integer)
             StringBuffer = New StringBuilder(TailleBufferTampon)
             DateHeureConnexion = DateTime.Now
-        End Sub
-    End Class
-
-    ''' <summary>
-    ''' Public pairing of a sender endpoint with a connection time.
-    ''' </summary>
-    Public Class ClientConnecte
-        Public IpClientEndPoint As IPEndPoint
-        Public DateHeureConnexion As DateTime
-        Public Sub New(ByVal IpClientEndPoint As IPEndPoint, ByVal DateHeureConnexion As DateTime)
-            Me.IpClientEndPoint = IpClientEndPoint
-            Me.DateHeureConnexion = DateHeureConnexion
         End Sub
     End Class
 

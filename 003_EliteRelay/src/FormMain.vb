@@ -226,9 +226,10 @@ Public Class FormMain
     Private Sub OuvrirConnexionChronometrage()
         Try
             _ClientBroadcast.OuvrirConnexion(Parametres.ChronometrageAdresseIp, Parametres.ChronometrageAdressePort, 0)
-            AfficherEtatConnexionChronometrage()
         Catch ex As Exception
             EcrireException(ex, True)
+        Finally
+            AfficherEtatConnexionChronometrage()
         End Try
     End Sub
 
@@ -253,9 +254,10 @@ Public Class FormMain
             Else
                 _ClientBroadcast.OuvrirConnexion(Parametres.ChronometrageAdresseIp, Parametres.ChronometrageAdressePort, 0)
             End If
-            AfficherEtatConnexionChronometrage()
         Catch ex As Exception
             EcrireException(ex, True)
+        Finally
+            AfficherEtatConnexionChronometrage()
         End Try
     End Sub
 
@@ -451,6 +453,7 @@ Public Class FormMain
     Private Sub OuvrirConnexionRaceMonitor()
         Try
             If Parametres.RaceMonitorActiver Then
+                _ServeurRaceMonitor.NombreClientsMaximum = Parametres.RaceMonitorNombreClientsMax
                 _ServeurRaceMonitor.Demarrer(Parametres.RaceMonitorPort, "")
             Else
                 ' When the relay is disabled, the server stops and the client list is emptied.
