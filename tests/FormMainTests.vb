@@ -26,6 +26,8 @@ Public Class FormMainTests
 
     <TearDown>
     Public Sub Fermer()
+        ' Closing, unlike disposing, runs FormClosing, which closes both connections.
+        Application.OpenForms.OfType(Of FormMain).ToList.ForEach(Sub(Form) Form.Close())
         MyProject.Forms.FormMain = Nothing
         _Clients.ForEach(Sub(Client) Client.Close())
         _Clients.Clear()
@@ -81,8 +83,8 @@ Public Class FormMainTests
         Dim Recu As String = Lire(Client, "$F,")
         Assert.That(Recu, Does.Not.Contain("$B,"))
         Envoyer(Chronometrage, Trames.Substring(150))
-        Recu = Lire(Client, "$H,3,")
-        For Each Ligne As String In {"$B,1,""Finale A""", "$E,""Circuit"",""1.2 km""", "$C,1,""Senior""", "$C,2,""Junior""", "$A,", "$COMP,", "$G,1,", "$J,", "$G,3,"}
+        Recu = Lire(Client, "$H,2,")
+        For Each Ligne As String In {"$B,1,""Finale A""", "$E,""Circuit"",""1.2 km""", "$C,1,""Senior""", "$C,2,""Junior""", "$A,", "$COMP,", "$G,1,", "$J,", "$G,2,"}
             Assert.That(Recu, Does.Contain(Ligne))
         Next
         Assert.That(Lire(Client, """Green """), Does.Match("\$F,10,""00:09:\d\d"",""\d\d:\d\d:\d\d"",""00:01:\d\d"",""Green """))

@@ -14,10 +14,10 @@ Module Outils
     ''' <summary>
     ''' Pumps the message loop until Condition holds, or fails the test after Secondes.
     ''' </summary>
-    Sub Attendre(ByVal Condition As Func(Of Boolean), Optional ByVal Secondes As Integer = 10)
+    Sub Attendre(ByVal Condition As Func(Of Boolean), Optional ByVal Secondes As Integer = 10, Optional ByVal Message As Func(Of String) = Nothing)
         Dim Limite As DateTime = DateTime.Now.AddSeconds(Secondes)
         While Not Condition()
-            If DateTime.Now > Limite Then Assert.Fail("Délai dépassé")
+            If DateTime.Now > Limite Then Assert.Fail("Délai dépassé " & If(Message Is Nothing, "", Message()))
             Application.DoEvents()
             Threading.Thread.Sleep(10)
         End While
@@ -35,18 +35,18 @@ Module Outils
                          Texte.Append(Text.Encoding.UTF8.GetString(Octets, 0, Client.GetStream.Read(Octets, 0, Octets.Length)))
                      End While
                      Return Texte.ToString.Contains(Attendu)
-                 End Function)
+                 End Function, Message:=Function() Texte.ToString)
         Return Texte.ToString
     End Function
 
     ''' <summary>
-    ''' Runs Action on the first open form of type T as soon as the message loop, modal or not,
+    ''' Runs Action on the last open form of type T as soon as the message loop, modal or not,
     ''' finds one.
     ''' </summary>
     Sub QuandOuvert(Of T As Form)(ByVal Action As Action(Of T))
         Dim Minuterie As New Timer With {.Interval = 50}
         AddHandler Minuterie.Tick, Sub()
-                                       Dim Dialogue As T = Application.OpenForms.OfType(Of T).FirstOrDefault
+                                       Dim Dialogue As T = Application.OpenForms.OfType(Of T).LastOrDefault
                                        If Dialogue Is Nothing Then Exit Sub
                                        Minuterie.Dispose()
                                        Action(Dialogue)

@@ -122,8 +122,12 @@ Public Class FormMain
 
     Private Sub LireParametres()
         Parametres = Parametres.Lire
-        ' Rectangle.Empty means no saved bounds, so the designer size and position are kept.
-        If Parametres.FormMain <> System.Drawing.Rectangle.Empty Then Bounds = Parametres.FormMain
+        ' Rectangle.Empty means no saved bounds, so the designer size and centred position are
+        ' kept. Saved bounds need a manual start position, which CenterScreen would override.
+        If Parametres.FormMain <> System.Drawing.Rectangle.Empty Then
+            StartPosition = FormStartPosition.Manual
+            Bounds = Parametres.FormMain
+        End If
         ' A width of 0 means no saved value, so the designer width is kept.
         If Parametres.LargeurColonneAdresseIp Then cClientsAdresseIp.Width = Parametres.LargeurColonneAdresseIp
         If Parametres.LargeurColonnePort Then cClientsPort.Width = Parametres.LargeurColonnePort
@@ -215,6 +219,7 @@ Public Class FormMain
         Dim FormReseau As New FormReseau
         ' Both connections are reopened only when the dialog is confirmed with OK.
         If FormReseau.ShowDialog = DialogResult.OK Then
+            Parametres.Ecrire(Parametres)
             OuvrirConnexionChronometrage()
             OuvrirConnexionRaceMonitor()
         End If
