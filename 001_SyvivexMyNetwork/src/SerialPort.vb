@@ -38,9 +38,9 @@ Public Class SerialPort
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         ' Reads the base class's private internalSerialStream field by reflection. When the field
-        ' holds no stream, only the base Dispose runs. Any error while disposing the stream is
+        ' is missing, as in Mono's SerialPort, or holds no stream, only the base Dispose runs. Any error while disposing the stream is
         ' swallowed, so the base Dispose is still reached.
-        Dim SerialStream As Object = GetType(System.IO.Ports.SerialPort).GetField("internalSerialStream", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Me)
+        Dim SerialStream As Object = GetType(System.IO.Ports.SerialPort).GetField("internalSerialStream", BindingFlags.Instance Or BindingFlags.NonPublic)?.GetValue(Me)
         If SerialStream IsNot Nothing Then
             Try
                 DirectCast(SerialStream, IO.Stream).Dispose()
