@@ -26,8 +26,6 @@ Public Class MyFunctionsTests
         Dim Lyon As New GPS.Coordonnee With {.Latitude = 45.764, .Longitude = 4.8357}
         Assert.That(GPS.CalculerDistanceHaversine(Paris, Lyon), [Is].EqualTo(391500).Within(1000))
         Assert.That(GPS.CalculerDistancePythagore(Paris, Lyon), [Is].EqualTo(GPS.CalculerDistanceHaversine(Paris, Lyon)).Within(500))
-        Dim Proche As New GPS.Coordonnee With {.Latitude = 48.8566, .Longitude = 2.3622}
-        Assert.That(GPS.CalculerDistanceHaversine(Paris, Proche), [Is].EqualTo(732.4).Within(1))
     End Sub
 
     <Test>

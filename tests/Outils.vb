@@ -14,10 +14,10 @@ Module Outils
     ''' <summary>
     ''' Pumps the message loop until Condition holds, or fails the test after Secondes.
     ''' </summary>
-    Sub Attendre(ByVal Condition As Func(Of Boolean), Optional ByVal Secondes As Integer = 10, Optional ByVal Message As Func(Of String) = Nothing)
+    Sub Attendre(ByVal Condition As Func(Of Boolean), Optional ByVal Secondes As Integer = 10)
         Dim Limite As DateTime = DateTime.Now.AddSeconds(Secondes)
         While Not Condition()
-            If DateTime.Now > Limite Then Assert.Fail("Délai dépassé " & If(Message Is Nothing, "", Message()))
+            If DateTime.Now > Limite Then Assert.Fail("Délai dépassé")
             Application.DoEvents()
             Threading.Thread.Sleep(10)
         End While
@@ -35,7 +35,7 @@ Module Outils
                          Texte.Append(Text.Encoding.UTF8.GetString(Octets, 0, Client.GetStream.Read(Octets, 0, Octets.Length)))
                      End While
                      Return Texte.ToString.Contains(Attendu)
-                 End Function, Message:=Function() Texte.ToString)
+                 End Function)
         Return Texte.ToString
     End Function
 
