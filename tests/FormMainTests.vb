@@ -143,6 +143,7 @@ Public Class FormMainTests
     Public Sub ReseauOkEnregistreEtRouvreLesConnexions()
         Dim Form As FormMain = Demarrer()
         AccepterChronometrage()
+        Dim Parti As String = CType(ConnecterClient(Form).Client.LocalEndPoint, IPEndPoint).Port.ToString
         Dim NouveauChronometrage As New TcpListener(IPAddress.Loopback, 0)
         NouveauChronometrage.Start()
         Dim NouveauPort As Integer = CType(NouveauChronometrage.LocalEndpoint, IPEndPoint).Port
@@ -161,6 +162,8 @@ Public Class FormMainTests
         AccepterChronometrage()
         _Parametres.RaceMonitorPort = NouveauPortRaceMonitor
         ConnecterClient(Form)
+        Assert.That(Form.lvClients.Items.Cast(Of ListViewItem).Select(Function(Item) Item.SubItems(1).Text), Does.Not.Contain(Parti))
+        Assert.That(Form.tsslRaceMonitorNombreClientsValeur.Text, [Is].EqualTo("1"))
     End Sub
 
     <Test>
