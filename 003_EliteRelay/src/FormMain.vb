@@ -459,7 +459,8 @@ Public Class FormMain
         Try
             If Parametres.RaceMonitorActiver Then
                 _ServeurRaceMonitor.NombreClientsMaximum = Parametres.RaceMonitorNombreClientsMax
-                ' Moving to another port closes the clients without ClientDisconnect, so the list is emptied here.
+                ' Moving to another port closes the clients without ClientDisconnect, so the list is
+                ' emptied here.
                 If _ServeurRaceMonitor.PortLocal <> Parametres.RaceMonitorPort Then FermerConnexionRaceMonitor()
                 _ServeurRaceMonitor.Demarrer(Parametres.RaceMonitorPort, "")
             Else
