@@ -9,7 +9,7 @@ Public Class FormMainTests
 
     Private Const COURSE As String = "*** RACE INFORMATION BEGIN ***" & vbCrLf & "1;Finale A;Circuit;1.2 km;65432;600000;10;GREEN FLAG" & vbCrLf & "*** RACE INFORMATION END ***" & vbCrLf
     Private Const RESULTATS As String = "*** RESULTS BEGIN ***" & vbCrLf &
-        "3f2504e0-4f89-11d3-9a0c-0305e82c3301;12;1;DUPONT Jean;FRA;Senior;Equipe A;5;312345;3;61234;62001;1" & vbCrLf &
+        "3f2504e0-4f89-11d3-9a0c-0305e82c3301;12;1;DUPONT Jean;FRA;Senior;Équipe A;5;312345;3;61234;62001;1" & vbCrLf &
         "9d8c7b6a-5f4e-4d3c-8b2a-1f0e9d8c7b6a;21;3;LEROY Luc;FRA;Junior;Equipe C;0;2000000000;0;2000000000;0;3" & vbCrLf &
         "*** RESULTS END ***" & vbCrLf
 
@@ -78,13 +78,15 @@ Public Class FormMainTests
         Dim Chronometrage As TcpClient = AccepterChronometrage()
         Dim Client As TcpClient = ConnecterClient(Form)
         Assert.That(Lire(Client, vbCrLf), Does.StartWith("$I,"))
-        Dim Trames As String = COURSE & RESULTATS
-        Envoyer(Chronometrage, Trames.Substring(0, 150))
+        ' The cut falls between the two bytes of the É.
+        Dim Trames() As Byte = Text.Encoding.UTF8.GetBytes(COURSE & RESULTATS)
+        Dim Coupure As Integer = Array.IndexOf(Trames, CByte(&HC3)) + 1
+        Chronometrage.GetStream.Write(Trames, 0, Coupure)
         Dim Recu As String = Lire(Client, "$F,")
         Assert.That(Recu, Does.Not.Contain("$B,"))
-        Envoyer(Chronometrage, Trames.Substring(150))
+        Chronometrage.GetStream.Write(Trames, Coupure, Trames.Length - Coupure)
         Recu = Lire(Client, "$H,2,")
-        For Each Ligne As String In {"$B,1,""Finale A""", "$E,""Circuit"",""1.2 km""", "$C,1,""Senior""", "$C,2,""Junior""", "$A,", "$COMP,", "$G,1,", "$J,", "$G,2,"}
+        For Each Ligne As String In {"$B,1,""Finale A""", "$E,""Circuit"",""1.2 km""", "$C,1,""Senior""", "$C,2,""Junior""", "$A,", "$COMP,", """Équipe A""", "$G,1,", "$J,", "$G,2,"}
             Assert.That(Recu, Does.Contain(Ligne))
         Next
         Assert.That(Lire(Client, """Green """), Does.Match("\$F,10,""00:09:\d\d"",""\d\d:\d\d:\d\d"",""00:01:\d\d"",""Green """))

@@ -19,7 +19,10 @@ Public Class MyNetworkTests
             Attendre(Function() Connectes.Count = 1)
             Dim Distant As IPEndPoint = Connectes.First
             Assert.That(Distant.Port, [Is].EqualTo(CType(Client.Client.LocalEndPoint, IPEndPoint).Port))
-            Client.GetStream.Write(Text.Encoding.UTF8.GetBytes("bonjour été"), 0, 13)
+            ' The first é is cut between two writes, which reach the server as two reads.
+            Client.GetStream.Write(Text.Encoding.UTF8.GetBytes("bonjour été"), 0, 9)
+            Attendre(Function() Serveur.ObtenirBufferClient(Distant).Length >= 8)
+            Client.GetStream.Write(Text.Encoding.UTF8.GetBytes("bonjour été"), 9, 4)
             Attendre(Function() Serveur.ObtenirBufferClient(Distant) = "bonjour été")
             Serveur.SupprimerBufferClient(Distant, 0, 8)
             Assert.That(Serveur.ObtenirBufferClient(Distant), [Is].EqualTo("été"))

@@ -26,6 +26,10 @@ Public Class ClientTcp
     Private _Connecte As Boolean
     Private _StringBuffer As New StringBuilder(TAILLE_BUFFER_TAMPON)
     Private _Encodage As Encoding = Encoding.UTF8
+    ''' <summary>
+    ''' Keeps the start of a character split between two reads until its end arrives.
+    ''' </summary>
+    Private _Decodeur As Decoder
     Private _ObjetSync As New Object
     Private Const TAILLE_BUFFER_TCP As Integer = 1024
     Private Const TAILLE_BUFFER_TAMPON As Integer = 8192
@@ -65,6 +69,7 @@ Public Class ClientTcp
                 _Stream = ClientTcp.GetStream
                 _IpDistanteEndPoint = ClientTcp.Client.RemoteEndPoint
                 _StringBuffer.Remove(0, _StringBuffer.Length)
+                _Decodeur = _Encodage.GetDecoder
                 _Connecte = True
                 AsyncOperation = New AsyncOperation(_Stream, TAILLE_BUFFER_TCP)
                 AsyncOperation.Stream.BeginRead(AsyncOperation.Buffer, 0, AsyncOperation.Buffer.Length, New AsyncCallback(AddressOf OnReadCallBack), AsyncOperation)
@@ -97,7 +102,8 @@ Public Class ClientTcp
         LogInfo(TraceLevel.Verbose, "Réception données (" & OctetsLus & " Octets)")
         SyncLock _ObjetSync
             If AsyncOperation.Stream IsNot _Stream Then Exit Sub
-            _StringBuffer.Append(_Encodage.GetString(AsyncOperation.Buffer, 0, OctetsLus))
+            Dim Caracteres(_Encodage.GetMaxCharCount(OctetsLus)) As Char
+            _StringBuffer.Append(Caracteres, 0, _Decodeur.GetChars(AsyncOperation.Buffer, 0, OctetsLus, Caracteres, 0))
             ' Keeps only the newest characters, as ServeurTcp does for each client.
             If _StringBuffer.Length > TAILLE_BUFFER_TAMPON Then
                 _StringBuffer.Remove(0, _StringBuffer.Length - TAILLE_BUFFER_TAMPON)

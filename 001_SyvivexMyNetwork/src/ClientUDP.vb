@@ -281,9 +281,16 @@ Public Class ClientUdp
                     End SyncLock
                 End If
             End If
+        Catch ex As SocketException When ex.SocketErrorCode = SocketError.ConnectionReset
+            ' A reset reported for an earlier send to a closed port leaves the socket usable, so
+            ' the next receive is armed while the socket is still open.
+            TraceApp.Ecrire(ex)
+            SyncLock _ObjetSync
+                If _ClientUdp IsNot Nothing Then _ClientUdp.BeginReceive(AddressOf OnReceiveCallBack, Nothing)
+            End SyncLock
         Catch ex As Exception
-            ' Any exception, including one from EndReceive after the socket is closed, is only
-            ' logged. No receive is armed on this path, so receiving stops here.
+            ' Any other exception, including one from EndReceive after the socket is closed, is
+            ' only logged. No receive is armed on this path, so receiving stops here.
             TraceApp.Ecrire(ex)
         End Try
     End Sub

@@ -272,9 +272,9 @@ Public Class ServeurTcp
                     End If
                     If Not _AccepterConnexionEnCours Then
                         _AccepterConnexionEnCours = True
-                        ' The callback receives no state object; it reads the listener from the
+                        ' The callback receives the listener as its state and compares it with the
                         ' field under the same lock.
-                        _ServeurTcp.BeginAcceptTcpClient(New AsyncCallback(AddressOf OnAcceptCallBack), Nothing)
+                        _ServeurTcp.BeginAcceptTcpClient(New AsyncCallback(AddressOf OnAcceptCallBack), _ServeurTcp)
                     End If
                 Else
                     ' Arret pour limite consommation CPU , même si l'aceept concerne des buffers systémes 
@@ -295,10 +295,10 @@ Public Class ServeurTcp
     '**** Nouvelle connexion client
     '*******
     Private Sub OnAcceptCallBack(ar As IAsyncResult)
+        Dim ClientIpEndPoint As IPEndPoint = Nothing
+        Dim ClientConnexion As ClientConnexion = Nothing
         Try
             Dim ClientTcp As TcpClient
-            Dim ClientIpEndPoint As IPEndPoint = Nothing
-            Dim ClientConnexion As ClientConnexion = Nothing
             Dim AsyncOperation As AsyncOperation
 
             Dim NombreClientConnectes As Integer
@@ -308,19 +308,21 @@ Public Class ServeurTcp
                 ' *************************************************************************
                 '*** On peut accepter de futur connexions suivant la config et le nombre dej à connectés
                 '*************************
-                _AccepterConnexionEnCours = False
+                ' An accept posted on a listener that Demarrer has since replaced leaves the new
+                ' listener and its pending accept alone.
+                If ar.AsyncState Is _ServeurTcp Then _AccepterConnexionEnCours = False
 
                 ' After Arreter the field is Nothing, so nothing is ended or stored and no event
                 ' is raised; the Finally still runs, but AccepterNouvelleConnexion does nothing
                 ' without a listener.
-                If _ServeurTcp IsNot Nothing Then
+                If _ServeurTcp IsNot Nothing AndAlso ar.AsyncState Is _ServeurTcp Then
                     '******************************************************************************
                     '*** En get async callback la connection est forcement etablie, pas de blocage
                     '******************************************
                     ClientTcp = _ServeurTcp.EndAcceptTcpClient(ar)
 
                     ' The StringBuilder starts with a capacity of TailleBufferTampon characters.
-                    ClientConnexion = New ClientConnexion(ClientTcp, _TailleBufferTampon)
+                    ClientConnexion = New ClientConnexion(ClientTcp, _TailleBufferTampon, _Encodage)
                     ClientIpEndPoint = ClientTcp.Client.RemoteEndPoint
 
                     '*****************************************************************
@@ -366,8 +368,9 @@ Public Class ServeurTcp
             End If
         Catch ex As Exception
             ' Accept failures are logged as warnings and not rethrown; the Finally keeps accepting
-            ' if the count allows.
+            ' if the count allows. A client already registered is closed, so it frees its place.
             Syvivex.MyTrace.TraceApp.Ecrire(TraceLevel.Warning, ex)
+            If ClientConnexion IsNot Nothing Then FermerClient(ClientIpEndPoint)
         Finally
             '**************************************
             '*** On attend de nouvelles connexions clients
@@ -413,7 +416,10 @@ Public Class ServeurTcp
                             '*************************************************
                             '*** On Stocke à la suite sauf dépassement de la udata buffer dynamique
                             '*************************************
-                            ClientConnexion.StringBuffer.Append(Encodage.GetString(AsyncOperation.Buffer, 0, OctetsLus))
+                            ' The client's decoder keeps the start of a character split between
+                            ' two reads until its end arrives.
+                            Dim Caracteres(Encodage.GetMaxCharCount(OctetsLus)) As Char
+                            ClientConnexion.StringBuffer.Append(Caracteres, 0, ClientConnexion.Decodeur.GetChars(AsyncOperation.Buffer, 0, OctetsLus, Caracteres, 0))
                             TailleBufferClient = ClientConnexion.StringBuffer.Length
                             ' Trimming removes the oldest characters so the newest text is kept.
                             ' Example with TailleBufferTampon 8192: 8000 characters held plus 500
@@ -712,9 +718,11 @@ Public Class ServeurTcp
         Public Stream As NetworkStream
         Public DateHeureConnexion As DateTime = DateTime.Now
         Public StringBuffer As StringBuilder
+        Public Decodeur As Decoder
 
-        Public Sub New(ClientTcp As TcpClient, TailleBuffer As Integer)
+        Public Sub New(ClientTcp As TcpClient, TailleBuffer As Integer, Encodage As Encoding)
             StringBuffer = New StringBuilder(TailleBuffer)
+            Decodeur = Encodage.GetDecoder
             Me.ClientTcp = ClientTcp
             Stream = Me.ClientTcp.GetStream
         End Sub
