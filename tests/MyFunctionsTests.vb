@@ -96,7 +96,14 @@ Public Class MyFunctionsTests
                            Assert.That(Resultat(Ftp, Sub() Ftp.TelechargerFichiers({"/course.txt"}, {Local})).Key, [Is].EqualTo(226))
                            Assert.That(IO.File.ReadAllText(Local), [Is].EqualTo(Contenu))
                            Assert.That(Ftp.ConnexionEnCours, [Is].False)
+                           ' A download cancelled during its first file leaves the next local file
+                           ' alone.
+                           Dim Suivant As String = IO.Path.GetTempFileName
+                           IO.File.WriteAllText(Suivant, "ancien")
+                           Ftp.TelechargerFichiers({"/course.txt", "/course.txt"}, {Local, Suivant})
                            Ftp.FermerConnexion()
+                           Assert.That(IO.File.ReadAllText(Suivant), [Is].EqualTo("ancien"))
+                           IO.File.Delete(Suivant)
                            IO.File.Delete(Local)
                        End Sub)
     End Sub
@@ -106,6 +113,7 @@ Public Class MyFunctionsTests
         AvecServeurFtp(Sub(Port, Dossier)
                            Dim Ftp As New FTP("127.0.0.1", Port, "coureur", "secret", 10, True)
                            Assert.That(Resultat(Ftp, Sub() Ftp.TesterConnexion("/fichier.csv")).Key, [Is].InRange(100, 299))
+                           Assert.That(Ftp.ConnexionEnCours, [Is].False)
                            Dim Refuse As New FTP("127.0.0.1", Port, "coureur", "faux", 10, True)
                            Dim Echec As KeyValuePair(Of Integer, String) = Resultat(Refuse, Sub() Refuse.TesterConnexion("/"))
                            Assert.That(Echec.Key, [Is].EqualTo(-1))

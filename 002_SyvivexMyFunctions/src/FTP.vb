@@ -282,6 +282,8 @@ Public Class FTP
                     CodeRetour = ExecuterCommande(ftpRequest)
                     ReponseServeur.AppendLine("[" & CodeRetour & "] Rename > " & FichierDistantTemp)
                 End If
+                ' A cancel also leaves the files after this one untouched.
+                If _AnnulerTransfert Then Exit For
             Next
         Catch ex As ThreadAbortException
             _AnnulerTransfert = True
@@ -376,6 +378,8 @@ Public Class FTP
                 FichierLocal.Close()
                 ftpStream.Close()
                 ftpResponse.Close()
+                ' A cancel leaves the local files after this one untouched.
+                If _AnnulerTransfert Then Exit For
             Next
         Catch ex As ThreadAbortException
             _AnnulerTransfert = True
@@ -413,6 +417,7 @@ Public Class FTP
             CodeRetour = -1
             ReponseServeur = ex.Message
         End Try
+        _ConnexionEnCours = False
         RaiseEvent ResultatCommande(CodeRetour, ReponseServeur)
     End Sub
 
