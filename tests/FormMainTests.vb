@@ -196,4 +196,11 @@ Public Class FormMainTests
         Assert.That(IO.File.ReadAllText(Syvivex.MyTrace.TraceApp.Fichier), Does.Contain("FormMain.OuvrirConnexionChronometrage"))
     End Sub
 
+    <Test>
+    Public Sub SynchroHorlogeLaisseVideUnTempsEcouleInconnu()
+        Dim Course As New RaceMonitor With {.CourseEnCours = True}
+        Course.DonneesTempsCourse(New TimeSpan(10, 0, 0), TimeSpan.FromSeconds(2))
+        Assert.That(Course.ObtenirDonneesTempsCourse, Does.StartWith("$F,,"""",""10:00:00"","""","))
+    End Sub
+
 End Class

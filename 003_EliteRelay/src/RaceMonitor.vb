@@ -752,10 +752,10 @@ Public Class RaceMonitor
 
         ' Between full updates the clock is advanced locally, and only while the race is running.
         ' For example, a remaining time of 00:10:00 and a sync of 00:00:02 gives 00:09:58.
-        ' MinValue means no remaining time is known, so it is left as is. The remaining time never
-        ' goes below zero.
+        ' MinValue means the time is not known, so it is left as is. The remaining time never goes
+        ' below zero.
         If Me._CourseEnCours = True Then
-            Me._TempsCourse.TempsEcoule = Me._TempsCourse.TempsEcoule.Add(TempsSynchro)
+            If Me._TempsCourse.TempsEcoule <> TimeSpan.MinValue Then Me._TempsCourse.TempsEcoule = Me._TempsCourse.TempsEcoule.Add(TempsSynchro)
             If Me._TempsCourse.TempsRestant <> TimeSpan.MinValue Then
                 Me._TempsCourse.TempsRestant = Me._TempsCourse.TempsRestant.Subtract(TempsSynchro)
                 If Me._TempsCourse.TempsRestant < TimeSpan.Zero Then Me._TempsCourse.TempsRestant = TimeSpan.Zero
