@@ -37,6 +37,23 @@ Public Class MyControlsTests
         Next
     End Sub
 
+    ''' <summary>
+    ''' Sends a key message to the control's window procedure, where the base text box itself
+    ''' acts on what the handlers leave to it.
+    ''' </summary>
+    Private Sub Message(ByVal Controle As Control, ByVal Msg As Integer, ByVal Touche As Integer)
+        GetType(Control).GetMethod("WndProc", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Controle, {Windows.Forms.Message.Create(Controle.Handle, Msg, New IntPtr(Touche), IntPtr.Zero)})
+    End Sub
+
+    ''' <summary>
+    ''' Presses and releases Touche through the messages, with the character it types, if any.
+    ''' </summary>
+    Private Sub Frapper(ByVal Controle As Control, ByVal Touche As Keys, Optional ByVal Caractere As Char = Nothing)
+        Message(Controle, &H100, Touche)
+        If Caractere <> Nothing Then Message(Controle, &H102, AscW(Caractere))
+        Message(Controle, &H101, Touche)
+    End Sub
+
     <Test>
     Public Sub ByteTextBoxAfficheEtSaisitDesOctets()
         Dim Octets As ByteTextBox = Ajouter(Of ByteTextBox)()
@@ -55,11 +72,22 @@ Public Class MyControlsTests
         Assert.That(Octets.Value(4), [Is].EqualTo(0))
         Octets.Text = "12-zz 34"
         Assert.That(Octets.Value, [Is].EqualTo({&H12, 0, &H34}))
+        ' The text shown, line breaks and all, reads back as the same bytes.
+        Octets.Text = "01 AB" & vbCrLf & "FF"
+        Assert.That(Octets.Value, [Is].EqualTo({&H1, &HAB, &HFF}))
         Octets.RemiseZero()
         Assert.That(Octets.Text, [Is].EqualTo("00 00" & vbCrLf & "00"))
         Octets.ReadOnly = True
         Taper(Octets, "5")
         Assert.That(Octets.Value, [Is].EqualTo({0, 0, 0}))
+        Frapper(Octets, Keys.D5, "5"c)
+        Frapper(Octets, Keys.Back, ChrW(8))
+        Frapper(Octets, Keys.Delete)
+        Assert.That(Octets.Text, [Is].EqualTo("00 00" & vbCrLf & "00"))
+        ' One byte per line breaks after every byte but the last.
+        Octets.TotalOctets = 5
+        Octets.OctetsParLigne = 1
+        Assert.That(Octets.Text, [Is].EqualTo(String.Join(vbCrLf, Enumerable.Repeat("00", 5))))
     End Sub
 
     <Test>
@@ -81,6 +109,15 @@ Public Class MyControlsTests
         Assert.That(Duree.Text, [Is].EqualTo("02 : 59 : 47 . 045"))
         Taper(Duree, "8")
         Assert.That(Duree.Value, [Is].EqualTo(New TimeSpan(0, 2, 59, 8, 45)))
+        ' A digit key that gives a symbol types nothing; one wheel notch steps once.
+        Taper(Duree, "&")
+        GetType(Control).GetMethod("OnMouseWheel", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Duree, {New MouseEventArgs(MouseButtons.None, 0, 0, 0, 120)})
+        Assert.That(Duree.Value, [Is].EqualTo(New TimeSpan(0, 2, 59, 9, 45)))
+        Duree.ReadOnly = True
+        Frapper(Duree.Controls.OfType(Of TextBox).First, Keys.D1, "1"c)
+        Frapper(Duree.Controls.OfType(Of TextBox).First, Keys.Delete)
+        Assert.That(Duree.Text, [Is].EqualTo("02 : 59 : 09 . 045"))
+        Duree.ReadOnly = False
         Duree.Format = "mm:ss"
         Duree.Value = TimeSpan.FromSeconds(-5)
         Assert.That(Duree.Text, [Is].EqualTo("00:00"))
@@ -103,6 +140,13 @@ Public Class MyControlsTests
         Arbre.EmpecherSelectionNoeudParent = True
         Arbre.SelectedNode = A
         Assert.That(Arbre.SelectedNode, [Is].SameAs(A11))
+        ' The block on expanding ends with the double-click that set it.
+        Arbre.EmpecherDevelopperReduireDoubleClic = True
+        For Each Methode As String In {"OnMouseDown", "OnMouseUp"}
+            GetType(Control).GetMethod(Methode, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Arbre, {New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})
+        Next
+        B.Expand()
+        Assert.That(B.IsExpanded, [Is].True)
     End Sub
 
     <Test>

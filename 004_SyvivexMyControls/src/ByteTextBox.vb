@@ -46,6 +46,8 @@ Public Class ByteTextBox
                 ' Existing bytes are kept up to the new size, and any added bytes start at zero.
                 ReDim Preserve _Valeur(_TotalOctets - 1)
             End If
+            ' Without bytes per line the minimum width follows the byte count.
+            If _OctetsParLigne = 0 Then MesurerLargeurCaracteres()
             AfficherTexte()
         End Set
     End Property
@@ -75,6 +77,7 @@ Public Class ByteTextBox
             Else
                 _TotalOctets = 0
             End If
+            If _OctetsParLigne = 0 Then MesurerLargeurCaracteres()
             AfficherTexte()
         End Set
     End Property
@@ -88,7 +91,7 @@ Public Class ByteTextBox
         Set(ByVal value As String)
             _Index = 0
             If value <> "" Then
-                Dim Octets() As String = value.Split(New Char() {"-", " "})
+                Dim Octets() As String = value.Split(New String() {"-", " ", vbCrLf}, StringSplitOptions.None)
                 If Octets.Length <> 0 Then
                     Dim b As Byte, i As Integer
                     ReDim _Valeur(Octets.Length - 1)
@@ -108,6 +111,7 @@ Public Class ByteTextBox
                 _Valeur = Nothing
                 _TotalOctets = 0
             End If
+            If _OctetsParLigne = 0 Then MesurerLargeurCaracteres()
             AfficherTexte()
         End Set
     End Property
@@ -220,8 +224,9 @@ Public Class ByteTextBox
                 Dim i As Integer
                 ' Each replacement turns a single space into two characters, so the counter is
                 ' bumped by one more than the step. With 4 bytes per line the breaks go at 11,
-                ' then 24, then 37. The end bound is read once, before any replacement.
-                For i = NbrCaracteres - 1 To Texte.Length - 1 Step NbrCaracteres
+                ' then 24, then 37. The end bound is read once, so it counts the characters that
+                ' the replacements add.
+                For i = NbrCaracteres - 1 To Texte.Length - 1 + (_TotalOctets - 1) \ _OctetsParLigne Step NbrCaracteres
                     Texte.Replace(" ", vbCrLf, i, 1)
                     i += 1
                 Next
@@ -330,6 +335,8 @@ Public Class ByteTextBox
             'Effectue le déplacement
             Dim Index As Integer = _Index, Index1, Index2 As Integer
             Index1 = Math.Floor(e.X / _TailleOctet.Width)
+            ' A click right of a full line stays on that line's last byte.
+            If _OctetsParLigne <> 0 Then Index1 = Math.Min(Index1, _OctetsParLigne - 1)
             ' The row comes from the character under the pointer. The column comes from X alone.
             Index2 = GetLineFromCharIndex(GetCharIndexFromPosition(e.Location))
             ' The column comes from the pixel width of "00 " and the row comes from the line under
@@ -377,7 +384,7 @@ Public Class ByteTextBox
                 'Saisie
             ElseIf e.KeyCode = Keys.V AndAlso Me._LectureSeule = False AndAlso Clipboard.ContainsText(TextDataFormat.Text) Then
                 Dim DonneesClipBoard As String = Clipboard.GetText(TextDataFormat.Text)
-                Dim DonneesClipBoardOctets() As String = DonneesClipBoard.Split(New Char() {"-", " "})
+                Dim DonneesClipBoardOctets() As String = DonneesClipBoard.Split(New String() {"-", " ", vbCrLf}, StringSplitOptions.None)
                 ' Pasting is accepted only when the token count matches the current size, so a
                 ' paste never resizes the buffer.
                 If _Valeur IsNot Nothing AndAlso DonneesClipBoardOctets.Length = _Valeur.Length Then
@@ -444,6 +451,10 @@ Public Class ByteTextBox
                 e.SuppressKeyPress = True
 
             End If
+        Else
+            ' Read-only: every key is consumed, so the base TextBox never edits the text itself.
+            e.Handled = True
+            e.SuppressKeyPress = True
         End If
 
         'Procède comme un contrôle normal

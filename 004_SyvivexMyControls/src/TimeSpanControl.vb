@@ -58,6 +58,11 @@ Public Class TimeSpanControl
     ''' </summary>
     Private _ResetNombreSaisie As Boolean
     Private _LectureSeule As Boolean
+    ''' <summary>
+    ''' True while the base class handles a wheel notification that OnMouseWheel has already
+    ''' stepped.
+    ''' </summary>
+    Private _MoletteEnCours As Boolean
 
 #End Region
 
@@ -255,9 +260,9 @@ Public Class TimeSpanControl
                 End If
             ElseIf _FormatChamps(Index).Format = "f"c Then
                 ' Ticks within the current second, at 10,000,000 per second, scaled to the field
-                ' width. With fff, 1.2345678 s leaves 2,345,678 ticks, and dividing by 10^4 rounds
-                ' to 235.
-                _FormatChamps(Index).Nombre = CInt((_Valeur.Ticks Mod 10000000) / 10 ^ (7 - _FormatChamps(Index).Taille))
+                ' width. With fff, 1.2345678 s leaves 2,345,678 ticks, and dividing by 10^4 drops
+                ' the rest to give 234.
+                _FormatChamps(Index).Nombre = CInt((_Valeur.Ticks Mod 10000000) \ CLng(10 ^ (7 - _FormatChamps(Index).Taille)))
                 _FormatChamps(Index).NombreMin = 0
                 _FormatChamps(Index).NombreMax = 9999 \ CInt(10 ^ (4 - _FormatChamps(Index).Taille))
             End If
@@ -368,7 +373,10 @@ Public Class TimeSpanControl
             CalculerValeur()
         End If
         API.HideCaret(Me.Controls(1).Handle)
+        ' The base handler steps through UpButton and DownButton, which then do nothing.
+        _MoletteEnCours = True
         MyBase.OnMouseWheel(e)
+        _MoletteEnCours = False
     End Sub
 
     Private Sub MouseMoveControl2(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
@@ -454,6 +462,10 @@ Public Class TimeSpanControl
                 e.Handled = True
                 e.SuppressKeyPress = True
             End If
+        Else
+            ' Read-only: every key is consumed, so the text box never edits the text itself.
+            e.Handled = True
+            e.SuppressKeyPress = True
         End If
         MyBase.OnKeyDown(e)
     End Sub
@@ -461,19 +473,22 @@ Public Class TimeSpanControl
     Protected Overrides Sub OnKeyPress(ByVal e As System.Windows.Forms.KeyPressEventArgs)
         If Not _LectureSeule Then
             Dim NombreSaisi As Integer
-            ' Only digits arrive here while editable, because OnKeyDown suppresses the key press
-            ' for every other key.
-            NombreSaisi = Integer.Parse(e.KeyChar)
-            With (_FormatChamps(_Index))
-                ' Shifts the digit in, keeping the last Taille - 1 digits. For mm, 05 followed by
-                ' 3 gives 53. 08 followed by 7 gives 87, which exceeds 59, so the field becomes 7.
-                .Nombre = (.Nombre Mod CInt(10 ^ (.Taille - 1))) * 10 + NombreSaisi
-                If _ResetNombreSaisie OrElse .Nombre > .NombreMax Then
-                    .Nombre = NombreSaisi
-                End If
-                _ResetNombreSaisie = False
-            End With
-            CalculerValeur()
+            ' Only digit keys arrive here while editable, because OnKeyDown suppresses the key
+            ' press for every other key. A digit key that gives a symbol, with Shift or on some
+            ' layouts, changes nothing.
+            If Integer.TryParse(e.KeyChar, NombreSaisi) Then
+                With (_FormatChamps(_Index))
+                    ' Shifts the digit in, keeping the last Taille - 1 digits. For mm, 05 followed
+                    ' by 3 gives 53. 08 followed by 7 gives 87, which exceeds 59, so the field
+                    ' becomes 7.
+                    .Nombre = (.Nombre Mod CInt(10 ^ (.Taille - 1))) * 10 + NombreSaisi
+                    If _ResetNombreSaisie OrElse .Nombre > .NombreMax Then
+                        .Nombre = NombreSaisi
+                    End If
+                    _ResetNombreSaisie = False
+                End With
+                CalculerValeur()
+            End If
             ' Marked handled so the base control does not insert the character itself.
             e.Handled = True
         End If
@@ -481,7 +496,7 @@ Public Class TimeSpanControl
     End Sub
 
     Public Overrides Sub UpButton()
-        If Not _LectureSeule Then
+        If Not _LectureSeule AndAlso Not _MoletteEnCours Then
             _FormatChamps(_Index).Nombre += 1
             CalculerValeur()
         End If
@@ -489,7 +504,7 @@ Public Class TimeSpanControl
     End Sub
 
     Public Overrides Sub DownButton()
-        If Not _LectureSeule Then
+        If Not _LectureSeule AndAlso Not _MoletteEnCours Then
             _FormatChamps(_Index).Nombre -= 1
             CalculerValeur()
         End If

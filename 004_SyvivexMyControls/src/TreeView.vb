@@ -122,7 +122,7 @@ Public Class TreeView
     End Sub
 
     Protected Overrides Sub OnBeforeCollapse(ByVal e As System.Windows.Forms.TreeViewCancelEventArgs)
-        ' _DoubleClic is set from the click count in OnMouseDown.
+        ' _DoubleClic is set from the click count in OnMouseDown and cleared in OnMouseUp.
         If _DoubleClic AndAlso _EmpecherDevelopperReduireDoubleClic Then
             e.Cancel = True
         End If
@@ -143,6 +143,12 @@ Public Class TreeView
             _DoubleClic = False
         End If
         MyBase.OnMouseDown(e)
+    End Sub
+
+    Protected Overrides Sub OnMouseUp(ByVal e As System.Windows.Forms.MouseEventArgs)
+        ' The block lasts only for the press of the double-click.
+        _DoubleClic = False
+        MyBase.OnMouseUp(e)
     End Sub
 
     Protected Overrides Sub OnNodeMouseClick(ByVal e As System.Windows.Forms.TreeNodeMouseClickEventArgs)
