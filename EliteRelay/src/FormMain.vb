@@ -25,7 +25,7 @@ Public Class FormMain
     ''' <summary>
     ''' These delegates let BeginInvoke run the handlers again on the UI thread.
     ''' </summary>
-    Public Delegate Sub DelegateDonneesBroadcastRecues(ByVal TypeBrodcast As EnumTypeBroadcast, ByVal Lignes() As String)
+    Public Delegate Sub DelegateDonneesBroadcastRecues(ByVal TypeBroadcast As EnumTypeBroadcast, ByVal Lignes() As String)
     Public Delegate Sub DelegateConnectionChanged(ByVal sender As Object, ByVal e As EventArgs)
     Public Delegate Sub DelegateDataReceived(ByVal sender As Object, ByVal e As IpEventArgs)
     Public Delegate Sub DelegateClientConnect(ByVal sender As Object, ByVal e As IpEventArgs)
@@ -343,7 +343,7 @@ Public Class FormMain
 
     Private Sub DonneesBroadcastRecues(ByVal TypeBroadcast As EnumTypeBroadcast, ByVal Lignes() As String)
         If TypeBroadcast = EnumTypeBroadcast.Course Then
-            Dim Elements() As String = Lignes(0).Split(CChar(";"))
+            Dim Elements() As String = Lignes(0).Split(";"c)
             ' Only the first body line is read, and it must have exactly 8 fields. A READY state
             ' is ignored completely.
             If Elements.Length = 8 AndAlso Not String.CompareOrdinal(Elements(7), "READY") = 0 Then
@@ -359,7 +359,7 @@ Public Class FormMain
                         _MesureTemps.Reset()
                         Dim EtatDrapeau = RaceMonitor.EnumDrapeau.Damier
                         ' An empty name and TimeSpan.MinValue are passed where there is no value.
-                        ' TimeSpan.MinValue marks a missing fastest lap, as it does below.
+                        ' TimeSpan.MinValue marks a missing remaining time, as it does below.
                         _RaceMonitor.DonneesTempsCourse("", TimeSpan.MinValue, DateTime.Now.TimeOfDay, TimeSpan.MinValue, EtatDrapeau)
                     End If
                 Else
@@ -377,14 +377,14 @@ Public Class FormMain
                     ' This is a millisecond value rounded to whole seconds, for example 65432
                     ' becomes 65000 ms. If the parse fails it is 0, which gives zero.
                     Dim TempsCourse As TimeSpan = TimeSpan.FromMilliseconds(CInt(TempsCourseBroadcast / 1000) * 1000)
-                    Dim TempsTourRapide As TimeSpan
+                    Dim TempsRestant As TimeSpan
                     If Elements(5) = "" Then
-                        TempsTourRapide = TimeSpan.MinValue
+                        TempsRestant = TimeSpan.MinValue
                     Else
                         ' The same variable is reused because TempsCourse has already been
-                        ' computed. A value that does not parse gives a fastest lap of zero.
+                        ' computed. A value that does not parse gives a remaining time of zero.
                         Integer.TryParse(Elements(5), TempsCourseBroadcast)
-                        TempsTourRapide = TimeSpan.FromMilliseconds(CInt(TempsCourseBroadcast / 1000) * 1000)
+                        TempsRestant = TimeSpan.FromMilliseconds(CInt(TempsCourseBroadcast / 1000) * 1000)
                     End If
                     ' Any other state leaves EtatDrapeau at its default value of 0.
                     Dim EtatDrapeau As RaceMonitor.EnumDrapeau
@@ -400,19 +400,19 @@ Public Class FormMain
                     End If
                     _RaceMonitor.DonneesCourse(NumeroCourseBroadcast, Elements(1))
                     _RaceMonitor.DonneesCircuit(Elements(2), Elements(3))
-                    _RaceMonitor.DonneesTempsCourse(Elements(6), TempsTourRapide, DateTime.Now.TimeOfDay, TempsCourse, EtatDrapeau)
+                    _RaceMonitor.DonneesTempsCourse(Elements(6), TempsRestant, DateTime.Now.TimeOfDay, TempsCourse, EtatDrapeau)
                 End If
             End If
         ElseIf TypeBroadcast = EnumTypeBroadcast.Classement Then
             For Cpt As Integer = 0 To Lignes.Length - 1
-                Dim Elements() As String = Lignes(Cpt).Split(CChar(";"))
+                Dim Elements() As String = Lignes(Cpt).Split(";"c)
                 ' Lines that do not have exactly 13 fields are skipped.
                 If Elements.Length = 13 Then
                     ' A malformed id throws here. That ends the loop, and the send below is
                     ' skipped for this frame.
                     Dim UniqueId As Guid = New Guid(Elements(0))
-                    Dim Position As Integer
-                    Integer.TryParse(Elements(2), Position)
+                    Dim Transpondeur As Integer
+                    Integer.TryParse(Elements(2), Transpondeur)
                     Dim Tour As Integer
                     Integer.TryParse(Elements(7), Tour)
                     Dim TempsTotal As TimeSpan
@@ -420,31 +420,31 @@ Public Class FormMain
                     Integer.TryParse(Elements(8), TempsTotalBroadcast)
                     ' TEMPS_MAX in the broadcast means no time. It is mapped to TimeSpan.MaxValue.
                     If TempsTotalBroadcast <> TEMPS_MAX Then
-                        TempsTotal = TimeSpan.FromMilliseconds(CDbl(TempsTotalBroadcast))
+                        TempsTotal = TimeSpan.FromMilliseconds(TempsTotalBroadcast)
                     Else
                         TempsTotal = TimeSpan.MaxValue
                     End If
-                    Dim LapTourRapide As Integer
-                    Integer.TryParse(Elements(9), LapTourRapide)
+                    Dim TourMeilleurTemps As Integer
+                    Integer.TryParse(Elements(9), TourMeilleurTemps)
+                    Dim MeilleurTemps As TimeSpan
+                    Dim MeilleurTempsBroadcast As Integer
+                    Integer.TryParse(Elements(10), MeilleurTempsBroadcast)
+                    If MeilleurTempsBroadcast <> TEMPS_MAX Then
+                        MeilleurTemps = TimeSpan.FromMilliseconds(MeilleurTempsBroadcast)
+                    Else
+                        MeilleurTemps = TimeSpan.MaxValue
+                    End If
                     Dim TempsTour As TimeSpan
                     Dim TempsTourBroadcast As Integer
-                    Integer.TryParse(Elements(10), TempsTourBroadcast)
-                    If TempsTourBroadcast <> TEMPS_MAX Then
-                        TempsTour = TimeSpan.FromMilliseconds(CDbl(TempsTourBroadcast))
-                    Else
-                        TempsTour = TimeSpan.MaxValue
-                    End If
-                    Dim TempsTourRapide As TimeSpan
-                    Dim TempsTourRapideBroadcast As Integer
-                    Integer.TryParse(Elements(11), TempsTourRapideBroadcast)
-                    ' The fastest lap has no TEMPS_MAX check, so it is always converted as
+                    Integer.TryParse(Elements(11), TempsTourBroadcast)
+                    ' The lap time has no TEMPS_MAX check, so it is always converted as
                     ' milliseconds.
-                    TempsTourRapide = TimeSpan.FromMilliseconds(CDbl(TempsTourRapideBroadcast))
-                    Dim ValeurClassement As Integer
-                    Integer.TryParse(Elements(12), ValeurClassement)
-                    _RaceMonitor.DonneesConcurrent(UniqueId, Elements(1), Position, "", Elements(3), Elements(4), Elements(5), Elements(6))
-                    _RaceMonitor.DonneesClassement(UniqueId, Tour, TempsTotal, LapTourRapide, TempsTour, ValeurClassement)
-                    _RaceMonitor.DonneesPassage(UniqueId, TempsTourRapide, TempsTotal)
+                    TempsTour = TimeSpan.FromMilliseconds(TempsTourBroadcast)
+                    Dim PositionDepart As Integer
+                    Integer.TryParse(Elements(12), PositionDepart)
+                    _RaceMonitor.DonneesConcurrent(UniqueId, Elements(1), Transpondeur, "", Elements(3), Elements(4), Elements(5), Elements(6))
+                    _RaceMonitor.DonneesClassement(UniqueId, Tour, TempsTotal, TourMeilleurTemps, MeilleurTemps, PositionDepart)
+                    _RaceMonitor.DonneesPassage(UniqueId, TempsTour, TempsTotal)
                 End If
             Next
             ' One full update goes to every client after all result lines have been applied.
