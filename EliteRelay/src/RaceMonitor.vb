@@ -81,7 +81,7 @@ Public Class RaceMonitor
 
             Return "$F," & Me.TourRestant & ",""" & TempsRestant & """,""" & _
                     String.Format("{0:D2}:{1:D2}:{2:D2}", Me.HeureJour.Hours, Me.HeureJour.Minutes, Me.HeureJour.Seconds) & """,""" & TempsEcoule & _
-                    """,""" & _TexteDrapeau & """" & Chr(13) & Chr(10)
+                    """,""" & _TexteDrapeau & """" & vbCrLf
         End Function
 
     End Class
@@ -138,7 +138,7 @@ Public Class RaceMonitor
 
         Public Function ObtenirDonnees() As String
             Me._Changement = False
-            Return "$B," & CStr(Me._Numero) & ",""" & Me._Nom & """" & Chr(13) & Chr(10)
+            Return "$B," & CStr(Me._Numero) & ",""" & Me._Nom & """" & vbCrLf
         End Function
 
     End Class
@@ -196,7 +196,7 @@ Public Class RaceMonitor
 
         Public Function ObtenirDonnees() As String
             Me._Changement = False
-            Return "$E,""" & Me.Nom & """,""" & Me.Distance & """" & Chr(13) & Chr(10)
+            Return "$E,""" & Me.Nom & """,""" & Me.Distance & """" & vbCrLf
         End Function
 
     End Class
@@ -251,7 +251,7 @@ Public Class RaceMonitor
 
         Public Function ObtenirDonnees() As String
             Me._Changement = False
-            Return "$C," & CStr(Me._NumeroCategorie) & ",""" & Me._Nom & """" & Chr(13) & Chr(10)
+            Return "$C," & CStr(Me._NumeroCategorie) & ",""" & Me._Nom & """" & vbCrLf
         End Function
 
     End Class
@@ -539,8 +539,8 @@ Public Class RaceMonitor
             Me._Changement = False
             ' Two lines are written for one competitor: "$A" with the transponder, and "$COMP"
             ' with the custom field.
-            Return "$A,""" & Me._NumeroUnique & """,""" & Me.Numero & """," & Me.Transpondeur.ToString & ",""" & Me.Prenom & """,""" & Me.Nom & """,""" & Me.Nationalite & """," & Me.NumeroCategorie.ToString & Chr(13) & Chr(10) & _
-                   "$COMP,""" & Me._NumeroUnique & """,""" & Me.Numero & """," & Me.NumeroCategorie.ToString & ",""" & Me.Prenom & """,""" & Me.Nom & """,""" & Me.Nationalite & """,""" & Me.ChampPerso & """" & Chr(13) & Chr(10)
+            Return "$A,""" & Me._NumeroUnique & """,""" & Me.Numero & """," & Me.Transpondeur.ToString & ",""" & Me.Prenom & """,""" & Me.Nom & """,""" & Me.Nationalite & """," & Me.NumeroCategorie.ToString & vbCrLf & _
+                   "$COMP,""" & Me._NumeroUnique & """,""" & Me.Numero & """," & Me.NumeroCategorie.ToString & ",""" & Me.Prenom & """,""" & Me.Nom & """,""" & Me.Nationalite & """,""" & Me.ChampPerso & """" & vbCrLf
         End Function
 
         Public Function ObtenirDonneesClassementTourTempsTotal() As String
@@ -559,7 +559,7 @@ Public Class RaceMonitor
                 TempsTotal = ""
             End If
 
-            Return "$G," & Me.PositionClassementTourTempsTotal & ",""" & Me._NumeroUnique & """," & Tour & ",""" & TempsTotal & """" & Chr(13) & Chr(10)
+            Return "$G," & Me.PositionClassementTourTempsTotal & ",""" & Me._NumeroUnique & """," & Tour & ",""" & TempsTotal & """" & vbCrLf
 
         End Function
 
@@ -577,7 +577,7 @@ Public Class RaceMonitor
                 MeilleurTemps = ""
             End If
 
-            Return "$H," & Me.PositionClassementMeilleurTemps & ",""" & Me._NumeroUnique & """," & Tour & ",""" & MeilleurTemps & """" & Chr(13) & Chr(10)
+            Return "$H," & Me.PositionClassementMeilleurTemps & ",""" & Me._NumeroUnique & """," & Tour & ",""" & MeilleurTemps & """" & vbCrLf
 
         End Function
 
@@ -592,7 +592,7 @@ Public Class RaceMonitor
                 String.Format("{0:D2}:{1:D2}:{2:D2}.{3:D3}", Me._TempsTour.Hours, Me._TempsTour.Minutes, Me._TempsTour.Seconds, Me._TempsTour.Milliseconds) & _
                 """,""" & _
                 String.Format("{0:D2}:{1:D2}:{2:D2}.{3:D3}", Me._TempsTotal.Hours, Me._TempsTotal.Minutes, Me._TempsTotal.Seconds, Me._TempsTotal.Milliseconds) & _
-                """" & Chr(13) & Chr(10)
+                """" & vbCrLf
             End If
             Return ""
         End Function
@@ -650,7 +650,7 @@ Public Class RaceMonitor
     ''' Used only to draw the eight-character competitor ids.
     ''' </summary>
     Private _Aleatoire As System.Random
-    Private _Intialisation As Boolean = False
+    Private _Initialisation As Boolean = False
     Private _Rafraichir As Boolean = False
     Private _TempsCourse As TempsCourse
     Private _Course As Course
@@ -708,7 +708,7 @@ Public Class RaceMonitor
     ''' not running, so only "$I" goes out until CourseEnCours is set again.
     ''' </summary>
     Public Sub Initialisation()
-        _Intialisation = True
+        _Initialisation = True
         _CourseEnCours = False
         _TempsCourse = New TempsCourse
         _Course = New Course
@@ -853,14 +853,14 @@ Public Class RaceMonitor
         If NouveauClient = False Then
             Me.CalculerClassement()
         Else
-            Me._Intialisation = True
+            Me._Initialisation = True
             Me._Rafraichir = True
         End If
 
-        If _Intialisation Then
+        If _Initialisation Then
             ' Time of day to the millisecond, and the date in invariant culture so month names do
             ' not depend on the machine's language.
-            Retour.Append("$I,""" & Date.Now.ToString("HH:mm:ss.fff") & """,""" & Date.Now.ToString("dd MMM yy", Globalization.CultureInfo.InvariantCulture) & """" & Chr(13) & Chr(10))
+            Retour.Append("$I,""" & Date.Now.ToString("HH:mm:ss.fff") & """,""" & Date.Now.ToString("dd MMM yy", Globalization.CultureInfo.InvariantCulture) & """" & vbCrLf)
         End If
 
         If _CourseEnCours Then
@@ -901,7 +901,7 @@ Public Class RaceMonitor
 
         ' Both flags are cleared after every call, even when no race is running. A refresh asked
         ' for while CourseEnCours is False is therefore dropped rather than held for later.
-        _Intialisation = False
+        _Initialisation = False
         _Rafraichir = False
 
         Return Retour.ToString()
@@ -913,27 +913,27 @@ Public Class RaceMonitor
     ''' change flag only when the position moves, so an unchanged order sends no "$G" or "$H" lines.
     ''' </summary>
     Private Sub CalculerClassement()
-        Dim List As List(Of Concurrent) = Me._Concurrents.Values.ToList
+        Dim Concurrents As List(Of Concurrent) = Me._Concurrents.Values.ToList
 
-        If List.Count <> 0 Then
+        If Concurrents.Count <> 0 Then
 
-            Dim Sort As ConcurrentComparer
+            Dim Comparateur As ConcurrentComparer
             Dim i As Integer
             Dim position As Integer
 
             position = 1
-            Sort = New ConcurrentComparer(ConcurrentComparer.EnumTypeClassement.MeilleurTemps)
-            List.Sort(Sort)
-            For i = 0 To List.Count - 1
-                List(i).PositionClassementMeilleurTemps = position
+            Comparateur = New ConcurrentComparer(ConcurrentComparer.EnumTypeClassement.MeilleurTemps)
+            Concurrents.Sort(Comparateur)
+            For i = 0 To Concurrents.Count - 1
+                Concurrents(i).PositionClassementMeilleurTemps = position
                 position += 1
             Next
 
             position = 1
-            Sort = New ConcurrentComparer(ConcurrentComparer.EnumTypeClassement.TourTempsTotal)
-            List.Sort(Sort)
-            For i = 0 To List.Count - 1
-                List(i).PositionClassementTourTempsTotal = position
+            Comparateur = New ConcurrentComparer(ConcurrentComparer.EnumTypeClassement.TourTempsTotal)
+            Concurrents.Sort(Comparateur)
+            For i = 0 To Concurrents.Count - 1
+                Concurrents(i).PositionClassementTourTempsTotal = position
                 position += 1
             Next
 
