@@ -5,7 +5,6 @@
 ' buffers are shared between the receive callback and caller threads and are guarded by
 ' _ObjetSync, while log lines and events are produced outside that lock. OuvrirConnexion must run
 ' before sends do anything, and FermerConnexion closes the socket and forgets every sender.
-Imports System.IO.Ports
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
@@ -332,7 +331,7 @@ Public Class ClientUdp
     ''' </summary>
     Private Sub OnSendCallBack(ByVal ar As IAsyncResult)
         Try
-            Dim bytes As Integer = _ClientUdp.EndSend(ar)
+            _ClientUdp.EndSend(ar)
         Catch ex As Exception
             TraceApp.Ecrire(ex)
         End Try

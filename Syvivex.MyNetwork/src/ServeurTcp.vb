@@ -489,7 +489,7 @@ Public Class ServeurTcp
     End Sub
     Public Sub EnvoyerDonnees(Octets As Byte(), IpClientEndPoint As IPEndPoint)
         Try
-            Dim NetworkStream As ClientConnexion
+            Dim ClientConnexion As ClientConnexion
             Dim AsyncOperation As AsyncOperation
 
             ' Logged before any check; a Nothing endpoint fails here and ends in the Catch.
@@ -499,11 +499,11 @@ Public Class ServeurTcp
                 '*** Traiter ecriture TCP sans blocage par l'asynchorne mesure de sécurité
                 '*** Comme on utilise begin write pour eviter de bloquer en cas de grosse data a écrire
                 If _Demarre Then
-                    NetworkStream = RechercherClient(IpClientEndPoint)
-                    If NetworkStream IsNot Nothing Then
+                    ClientConnexion = RechercherClient(IpClientEndPoint)
+                    If ClientConnexion IsNot Nothing Then
                         ' The bytes are copied into the operation, so the caller may reuse its
                         ' array once this method returns.
-                        AsyncOperation = New AsyncOperation(NetworkStream.Stream, IpClientEndPoint, Octets)
+                        AsyncOperation = New AsyncOperation(ClientConnexion.Stream, IpClientEndPoint, Octets)
                         ' BeginWrite returns without waiting for the transfer; completion and
                         ' errors surface in OnWriteCallBack.
                         AsyncOperation.Stream.BeginWrite(AsyncOperation.Buffer, 0, AsyncOperation.Buffer.Length, New AsyncCallback(AddressOf OnWriteCallBack), AsyncOperation)
