@@ -430,9 +430,7 @@ Public Class FTP
         If (_MonThreadFtp IsNot Nothing) Then
             If _MonThreadFtp.IsAlive Then
                 _AnnulerTransfert = True
-                Dim AttendreThread As Boolean
-                AttendreThread = _MonThreadFtp.Join(2000)
-                If AttendreThread = False Then
+                If _MonThreadFtp.Join(2000) = False Then
                     _MonThreadFtp.Abort()
                     _MonThreadFtp.Join()
                 End If
@@ -450,10 +448,9 @@ Public Class FTP
         Dim ftpRequest As FtpWebRequest
         Dim ftpResponse As FtpWebResponse
         Dim Boucle As Integer
-        Dim ReponseServer As StringBuilder = New StringBuilder
+        Dim ReponseServeur As StringBuilder = New StringBuilder
         Dim InfoFichiers As List(Of FtpInfoFichier) = New List(Of FtpInfoFichier)
         Dim ListeTemp() As String
-        Dim InfoTemp As FtpInfoFichier()
         Dim OctetsRecus As Integer
 
         Try
@@ -468,7 +465,7 @@ Public Class FTP
             OctetsRecus = ftpStream.Read(dbBuffer, 0, dbBuffer.Length)
             Do Until OctetsRecus = 0
                 ' Encoding.Default is the ANSI code page of the machine.
-                ReponseServer.Append(Encoding.Default.GetString(dbBuffer, 0, OctetsRecus))
+                ReponseServeur.Append(Encoding.Default.GetString(dbBuffer, 0, OctetsRecus))
                 If _AnnulerTransfert Then Exit Do
                 OctetsRecus = ftpStream.Read(dbBuffer, 0, dbBuffer.Length)
             Loop
@@ -477,12 +474,11 @@ Public Class FTP
             ftpResponse.Close()
         Catch ex As Exception
             TraceApp.Ecrire(ex)
-            InfoTemp = InfoFichiers.ToArray
-            Return InfoTemp
+            Return InfoFichiers.ToArray
         End Try
 
         If _AnnulerTransfert = False Then
-            ListeTemp = ReponseServer.ToString.Split(New String() {vbNewLine}, StringSplitOptions.RemoveEmptyEntries)
+            ListeTemp = ReponseServeur.ToString.Split(New String() {vbNewLine}, StringSplitOptions.RemoveEmptyEntries)
             For Boucle = 0 To ListeTemp.Length - 1
                 If ListeTemp(Boucle).EndsWith(".") = False Then
                     InfoFichiers.Add(New FtpInfoFichier(RepertoireDistant, ListeTemp(Boucle)))
