@@ -333,15 +333,15 @@ Public Class ByteTextBox
     Protected Overrides Sub OnMouseDown(ByVal e As System.Windows.Forms.MouseEventArgs)
         If _LectureSeule = False AndAlso _TotalOctets <> 0 Then
             'Effectue le déplacement
-            Dim Index As Integer = _Index, Index1, Index2 As Integer
-            Index1 = Math.Floor(e.X / _TailleOctet.Width)
+            Dim Index As Integer = _Index, IndexColonne, IndexLigne As Integer
+            IndexColonne = Math.Floor(e.X / _TailleOctet.Width)
             ' A click right of a full line stays on that line's last byte.
-            If _OctetsParLigne <> 0 Then Index1 = Math.Min(Index1, _OctetsParLigne - 1)
+            If _OctetsParLigne <> 0 Then IndexColonne = Math.Min(IndexColonne, _OctetsParLigne - 1)
             ' The row comes from the character under the pointer. The column comes from X alone.
-            Index2 = GetLineFromCharIndex(GetCharIndexFromPosition(e.Location))
+            IndexLigne = GetLineFromCharIndex(GetCharIndexFromPosition(e.Location))
             ' The column comes from the pixel width of "00 " and the row comes from the line under
             ' the pointer. This only matches the display because the font is monospaced.
-            _Index = Index1 + Index2 * _OctetsParLigne
+            _Index = IndexColonne + IndexLigne * _OctetsParLigne
 
             'Sélection du champ en cours et suppression du texte surligné
             SelectionnerChamps()

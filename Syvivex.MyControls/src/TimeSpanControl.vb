@@ -193,7 +193,6 @@ Public Class TimeSpanControl
     Private Sub InitialiserFormatChamps()
         Dim FormatPrecedent As Char
         Dim TopFormatDifferent As Boolean
-        Dim IndexDebut As Integer
         Dim Taille As Integer
         Dim IndexPrecedent As Integer
         Const VIDE As Integer = -1
@@ -244,7 +243,7 @@ Public Class TimeSpanControl
                     _FormatChamps(Index).NombreMin = 0
                     _FormatChamps(Index).NombreMax = 99
                 Else
-                    _FormatChamps(Index).Nombre = CInt(Math.Floor(CDec(_Valeur.Minutes)))
+                    _FormatChamps(Index).Nombre = _Valeur.Minutes
                     _FormatChamps(Index).NombreMin = 0
                     _FormatChamps(Index).NombreMax = 59
                 End If
@@ -254,15 +253,14 @@ Public Class TimeSpanControl
                     _FormatChamps(Index).NombreMin = 0
                     _FormatChamps(Index).NombreMax = 99
                 Else
-                    _FormatChamps(Index).Nombre = CInt(Math.Floor(CDec(_Valeur.Seconds)))
+                    _FormatChamps(Index).Nombre = _Valeur.Seconds
                     _FormatChamps(Index).NombreMin = 0
                     _FormatChamps(Index).NombreMax = 59
                 End If
             ElseIf _FormatChamps(Index).Format = "f"c Then
-                ' Ticks within the current second, at 10,000,000 per second, scaled to the field
-                ' width. With fff, 1.2345678 s leaves 2,345,678 ticks, and dividing by 10^4 drops
-                ' the rest to give 234.
-                _FormatChamps(Index).Nombre = CInt((_Valeur.Ticks Mod 10000000) \ CLng(10 ^ (7 - _FormatChamps(Index).Taille)))
+                ' Ticks within the current second, scaled to the field width. With fff, 1.2345678 s
+                ' leaves 2,345,678 ticks, and dividing by 10^4 drops the rest to give 234.
+                _FormatChamps(Index).Nombre = CInt((_Valeur.Ticks Mod TimeSpan.TicksPerSecond) \ CLng(10 ^ (7 - _FormatChamps(Index).Taille)))
                 _FormatChamps(Index).NombreMin = 0
                 _FormatChamps(Index).NombreMax = 9999 \ CInt(10 ^ (4 - _FormatChamps(Index).Taille))
             End If
@@ -270,13 +268,13 @@ Public Class TimeSpanControl
     End Sub
 
     ''' <summary>
-    ''' Rebuilds _Value from the fields in list order. It then redraws the text and raises
+    ''' Rebuilds _Valeur from the fields in list order. It then redraws the text and raises
     ''' ValueChanged only when the value differs.
     ''' </summary>
     Private Sub CalculerValeur()
-        Dim Value As TimeSpan
-        Dim Centieme As Integer
-        Value = _Valeur
+        Dim ValeurPrecedente As TimeSpan
+        Dim TicksFraction As Integer
+        ValeurPrecedente = _Valeur
         _Valeur = TimeSpan.Zero
         For index As Integer = 0 To _FormatChamps.Count - 1
             ' Out-of-range numbers wrap to the other end of the range, so Up on 59 minutes gives
@@ -293,15 +291,15 @@ Public Class TimeSpanControl
             ElseIf _FormatChamps(index).Format = "s"c Then
                 _Valeur = _Valeur.Add(TimeSpan.FromSeconds(_FormatChamps(index).Nombre - _Valeur.Seconds))
             ElseIf _FormatChamps(index).Format = "f"c Then
-                Centieme = CInt(_FormatChamps(index).Nombre * 10 ^ (7 - _FormatChamps(index).Taille))
+                TicksFraction = CInt(_FormatChamps(index).Nombre * 10 ^ (7 - _FormatChamps(index).Taille))
                 ' Mod binds before the subtraction, so this replaces the sub-second ticks already
                 ' present. For example, 235 in an fff field becomes 2,350,000 ticks.
-                _Valeur = _Valeur.Add(TimeSpan.FromTicks(Centieme - _Valeur.Ticks Mod 10000000))
+                _Valeur = _Valeur.Add(TimeSpan.FromTicks(TicksFraction - _Valeur.Ticks Mod TimeSpan.TicksPerSecond))
             End If
         Next
         AfficherTexte()
         SelectionnerChamps()
-        If _Valeur <> Value Then
+        If _Valeur <> ValeurPrecedente Then
             RaiseEvent ValueChanged(Me, New EventArgs())
         End If
     End Sub
@@ -396,24 +394,24 @@ Public Class TimeSpanControl
 
     Protected Overrides Sub OnMouseDown(ByVal e As System.Windows.Forms.MouseEventArgs)
         If Not _LectureSeule Then
-            Dim ParentIndex As Integer
-            Dim ChildIndex As Integer
-            Dim LastIndex As Integer
-            ChildIndex = 0
-            LastIndex = _Index
+            Dim IndexChamps As Integer
+            Dim IndexCaractere As Integer
+            Dim IndexPrecedent As Integer
+            IndexCaractere = 0
+            IndexPrecedent = _Index
             ' Finds the first character whose right edge lies past the click.
-            While ChildIndex < _LargeurCaracteres.Length AndAlso e.X > _LargeurCaracteres(ChildIndex)
-                ChildIndex += 1
+            While IndexCaractere < _LargeurCaracteres.Length AndAlso e.X > _LargeurCaracteres(IndexCaractere)
+                IndexCaractere += 1
             End While
-            ParentIndex = 0
+            IndexChamps = 0
             ' Finds the first field ending at or after that character. In "hh : mm", a click on
             ' the space right after hh still selects hh, while a click on the colon selects mm.
-            While ParentIndex < _FormatChamps.Count AndAlso ChildIndex > _FormatChamps(ParentIndex).IndexDebut + _FormatChamps(ParentIndex).Taille
-                ParentIndex += 1
+            While IndexChamps < _FormatChamps.Count AndAlso IndexCaractere > _FormatChamps(IndexChamps).IndexDebut + _FormatChamps(IndexChamps).Taille
+                IndexChamps += 1
             End While
-            _Index = ParentIndex
+            _Index = IndexChamps
             ' Moving to another field makes the next digit replace its content.
-            If LastIndex <> _Index Then
+            If IndexPrecedent <> _Index Then
                 _ResetNombreSaisie = True
             End If
             SelectionnerChamps()

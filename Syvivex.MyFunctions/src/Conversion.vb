@@ -27,7 +27,7 @@ Public NotInheritable Class Conversion
                     Case "s"c
                         Nombre = If(NumeroChamp = 0, CLng(Math.Floor(Valeur.TotalSeconds)), Valeur.Seconds)
                     Case Else
-                        Nombre = (Valeur.Ticks Mod 10000000) \ CLng(10 ^ (7 - Taille))
+                        Nombre = (Valeur.Ticks Mod TimeSpan.TicksPerSecond) \ CLng(10 ^ (7 - Taille))
                 End Select
                 Texte.Append(Nombre.ToString("D" & Taille))
                 Index += Taille
