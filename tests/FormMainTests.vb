@@ -1,7 +1,7 @@
 Imports EliteRelay.My
 
 ''' <summary>
-''' EliteRelay's jobs through FormMain as the program runs it: the default instance from My.Forms,
+''' EliteRelay at work through FormMain as the program runs it: the default instance from My.Forms,
 ''' shown, with a local listener as timing system and TCP clients as Race Monitor displays.
 ''' </summary>
 <TestFixture>

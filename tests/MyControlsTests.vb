@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports Syvivex.MyControls
 
 ''' <summary>
-''' Syvivex.MyControls's jobs, on a form shown under Xvfb: keys go through the controls' own
+''' Syvivex.MyControls at work, on a form shown under Xvfb: keys go through the controls' own
 ''' OnKeyDown and OnKeyPress, as the message loop would call them, or through the window procedure
 ''' where the base text box's own handling matters.
 ''' </summary>

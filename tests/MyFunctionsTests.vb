@@ -1,7 +1,7 @@
 Imports Syvivex.MyFunctions
 
 ''' <summary>
-''' Syvivex.MyFunctions's jobs: GPS conversions and distances, the duration text of
+''' Syvivex.MyFunctions at work: GPS conversions and distances, the duration text of
 ''' TimeSpanControl, and FTP transfers against a pyftpdlib server on this machine.
 ''' </summary>
 <TestFixture>

@@ -1,7 +1,7 @@
 Imports Syvivex.MyNetwork
 
 ''' <summary>
-''' Syvivex.MyNetwork's jobs as a caller uses them: the TCP server, the UDP client and the serial
+''' Syvivex.MyNetwork at work as a caller uses it: the TCP server, the UDP client and the serial
 ''' port list, with a socat pseudo-terminal standing in for a device.
 ''' </summary>
 <TestFixture>
